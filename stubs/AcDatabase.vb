@@ -8,7 +8,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Public Sub New(buildDefaultDrawing As Boolean, noDocument As Boolean)
             Layers.Db = Me : Blocks.Db = Me : RegApps.Db = Me
-            Layers.Add(New LayerTableRecord With {.Name = "0"})
+            GetLayer("0")
             Blocks.Add(New BlockTableRecord With {.Name = BlockTableRecord.ModelSpace})
         End Sub
         Public ReadOnly Property LayerTableId As ObjectId
@@ -26,6 +26,12 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return RegApps.ObjectId
             End Get
         End Property
+        ''' <summary>The layer of that name, added with defaults when missing.</summary>
+        Friend Function GetLayer(name As String) As LayerTableRecord
+            Dim lay As LayerTableRecord = Layers.Find(name)
+            If lay Is Nothing Then lay = New LayerTableRecord With {.Name = name} : Layers.Add(lay)
+            Return lay
+        End Function
         Friend ReadOnly Property ModelSpace As BlockTableRecord
             Get
                 Return Blocks.Find(BlockTableRecord.ModelSpace)
@@ -40,8 +46,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Dim ent As Entity = Nothing
                 Select Case f(0)
                     Case "LAYER"
-                        Dim lay As LayerTableRecord = Layers.Find(f(1))
-                        If lay Is Nothing Then lay = New LayerTableRecord With {.Name = f(1)} : Layers.Add(lay)
+                        Dim lay As LayerTableRecord = GetLayer(f(1))
                         lay.Color = Color.FromColorIndex(ColorMethod.ByAci, Short.Parse(f(2)))
                         lay.LineWeight = Integer.Parse(f(3))
                         lay.IsPlottable = f(4) = "1"
@@ -78,7 +83,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 If ent IsNot Nothing Then
                     ent.Layer = f(1)
                     If TypeOf ent IsNot BlockReference Then ent.Pts = Points(f, 2)
-                    If Not Layers.Has(f(1)) Then Layers.Add(New LayerTableRecord With {.Name = f(1)})
+                    GetLayer(f(1))
                     owner.AppendEntity(ent)
                 End If
             Next
@@ -145,9 +150,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Sub
 
         Private Function CloneInto(ent As Entity, target As Database, cloning As DuplicateRecordCloning) As Entity
-            Dim src As LayerTableRecord = Layers.Find(ent.Layer), dst As LayerTableRecord = target.Layers.Find(ent.Layer)
-            If src IsNot Nothing AndAlso (dst Is Nothing OrElse cloning = DuplicateRecordCloning.Replace) Then
-                If dst Is Nothing Then dst = New LayerTableRecord With {.Name = src.Name} : target.Layers.Add(dst)
+            Dim src As LayerTableRecord = Layers.Find(ent.Layer)
+            If src IsNot Nothing AndAlso (Not target.Layers.Has(src.Name) OrElse cloning = DuplicateRecordCloning.Replace) Then
+                Dim dst As LayerTableRecord = target.GetLayer(src.Name)
                 dst.Color = src.Color : dst.LineWeight = src.LineWeight : dst.IsPlottable = src.IsPlottable : dst.IsLocked = src.IsLocked
             End If
             Dim br As BlockReference = TryCast(ent, BlockReference)
