@@ -178,12 +178,12 @@ Public Class AcScriptObjects_XRefBlkSync
     End Property
 
     Overrides Function initAssembly(ByVal Path As String) As Boolean
-        Dim functionReturnValue As Boolean = False
+        Dim ret As Boolean = False
         Try
-            functionReturnValue = True
+            ret = True
         Catch ex As Exception
         End Try
-        Return functionReturnValue
+        Return ret
     End Function
 
     ''' <summary>
@@ -297,10 +297,10 @@ Public Class AcScriptObjects_XRefBlkSync
         End Try
     End Function
 
-    Private Sub CleanHyperlinks(ByVal tas As Transaction, ByVal doc As Document)
-        Dim seed As SelectionSet = getSelectionSet(doc.Editor, pImportLayDest, True, False, "")
-        If seed IsNot Nothing AndAlso seed.GetObjectIds.Length > 0 Then
-            Dim dbocol As DBObjectCollection = SelectionSet_to_DBObjectCollection(seed, tas, OpenMode.ForWrite)
+    Private Sub CleanFoundMarkers(ByVal tas As Transaction, ByVal doc As Document)
+        Dim selSs As SelectionSet = getSelectionSet(doc.Editor, pImportLayDest, True, False, "")
+        If selSs IsNot Nothing AndAlso selSs.GetObjectIds.Length > 0 Then
+            Dim dbocol As DBObjectCollection = SelectionSet_to_DBObjectCollection(selSs, tas, OpenMode.ForWrite)
             For Each ent As Entity In dbocol
                 ' An xdata buffer holding only the application name removes this application's
                 ' xdata from the entity. This clears the FOUND markers on the target layers,
@@ -365,7 +365,7 @@ Public Class AcScriptObjects_XRefBlkSync
                 oldta.TransactionManager.AddNewlyCreatedDBObject(regApp, True)
             End If
 
-            CleanHyperlinks(oldta, olddoc)
+            CleanFoundMarkers(oldta, olddoc)
             Dim IDObjectColl As New ObjectIdCollection
 
             Dim attrtranssplit() As String = pAttributeMatrix.Split(";")
@@ -479,31 +479,31 @@ Public Class AcScriptObjects_XRefBlkSync
                 For Each oBl In IDObjectColl
                     Try
                         'zuerst den Block laden
-                        Dim oldblkrec As BlockReference = CType(oldta.GetObject(clone.Lookup(CType(oBl, ObjectId)).Value, OpenMode.ForWrite), BlockReference)
+                        Dim clonedblkref As BlockReference = CType(oldta.GetObject(clone.Lookup(CType(oBl, ObjectId)).Value, OpenMode.ForWrite), BlockReference)
                         'Layer-Konvertierung
-                        Dim layatvusetmp As String = ""
+                        Dim layDest As String = ""
                         ' The first key that matches wins. Keys are lower case and act as Like
                         ' patterns, and their enumeration order is not the order of the list.
                         For Each layconvkey As String In laymatrix.Keys
-                            If oldblkrec.Layer.ToLower Like layconvkey.ToLower Then
-                                layatvusetmp = laymatrix(layconvkey)
+                            If clonedblkref.Layer.ToLower Like layconvkey.ToLower Then
+                                layDest = laymatrix(layconvkey)
                                 Exit For
                             End If
                         Next
-                        If layatvusetmp <> String.Empty Then
-                            createLayer(oldta, olddoc.Database, layatvusetmp, 7, -1, 0, "", True, True, 0)
-                            oldblkrec.Layer = layatvusetmp
+                        If layDest <> String.Empty Then
+                            createLayer(oldta, olddoc.Database, layDest, 7, -1, 0, "", True, True, 0)
+                            clonedblkref.Layer = layDest
                         End If
 
                         ' The target block is inserted at the clone's position and on its
                         ' converted layer. Its rotation is copied afterwards.
-                        Dim newblkID As ObjectId = BlockRefInsert(oldta, olddoc, Nothing, pImportBlkDest, oldblkrec.Position, oldblkrec.LayerId, New Scale3d(Me.pImportBlkScaleDest, Me.pImportBlkScaleDest, Me.pImportBlkScaleDest), 0, True, TORTERIOMessaging.MsgTypes.AllErrorTypes)
+                        Dim newblkID As ObjectId = BlockRefInsert(oldta, olddoc, Nothing, pImportBlkDest, clonedblkref.Position, clonedblkref.LayerId, New Scale3d(Me.pImportBlkScaleDest, Me.pImportBlkScaleDest, Me.pImportBlkScaleDest), 0, True, TORTERIOMessaging.MsgTypes.AllErrorTypes)
                         pSyncedBlks.Add(newblkID)
                         'Setzen Winkel
-                        Dim newbkl As BlockReference = CType(oldta.GetObject(newblkID, OpenMode.ForWrite), BlockReference)
-                        newbkl.Rotation = oldblkrec.Rotation
+                        Dim newblk As BlockReference = CType(oldta.GetObject(newblkID, OpenMode.ForWrite), BlockReference)
+                        newblk.Rotation = clonedblkref.Rotation
                         'Löschen von den Attributen aus dem gerade einzufügenden Block
-                        For Each AttID As ObjectId In newbkl.AttributeCollection
+                        For Each AttID As ObjectId In newblk.AttributeCollection
                             Dim attref As AttributeReference = CType(oldta.GetObject(AttID, OpenMode.ForWrite), AttributeReference)
                             ' All attributes are blanked first so that only values mapped from the
                             ' matrix end up in the new block.
@@ -515,8 +515,8 @@ Public Class AcScriptObjects_XRefBlkSync
                             If attrtranssplit(i).Contains("|") Then
                                 Dim OldAttName As String = attrtranssplit(i).Split("|")(0)
                                 Dim NewAttName As String = attrtranssplit(i).Split("|")(1)
-                                Dim newattref As AttributeReference = BlockRefGetAttRef(oldta, newbkl.AttributeCollection, NewAttName, OpenMode.ForWrite)
-                                Dim oldattref As AttributeReference = BlockRefGetAttRef(oldta, oldblkrec.AttributeCollection, OldAttName, OpenMode.ForWrite)
+                                Dim newattref As AttributeReference = BlockRefGetAttRef(oldta, newblk.AttributeCollection, NewAttName, OpenMode.ForWrite)
+                                Dim oldattref As AttributeReference = BlockRefGetAttRef(oldta, clonedblkref.AttributeCollection, OldAttName, OpenMode.ForWrite)
                                 If oldattref IsNot Nothing AndAlso newattref IsNot Nothing Then
                                     newattref.TextString = oldattref.TextString
                                     newattref.Rotation = oldattref.Rotation
@@ -527,14 +527,14 @@ Public Class AcScriptObjects_XRefBlkSync
                         ' Only the freshly inserted target block remains. If a clone fails before
                         ' this line, it stays in the drawing and the loop continues with the next
                         ' one.
-                        oldblkrec.Erase()
+                        clonedblkref.Erase()
                     Catch ex As Exception
                         TORTERIOMessaging.MessageAdd2("Error converting old to new block / Fehler beim umwandeln vom alten auf den neuen Block", ex, TORTERIOMessaging.MsgTypes.AllErrorTypes)
                     End Try
                 Next
 
-                'Dann die Hyperlinks löschen
-                CleanHyperlinks(oldta, olddoc)
+                'Dann die FOUND-Markierungen löschen
+                CleanFoundMarkers(oldta, olddoc)
             End If
             ' The xref transaction is disposed without commit, so nothing is written back to the
             ' xref file.
