@@ -225,8 +225,7 @@ Public Class AcScriptObjects_XRefBlkSync
                                         Dim Ddic As DBDictionary = ditem.Value.GetObject(OpenMode.ForRead)
                                         For Each dditem In Ddic
                                             If dditem.ToString.Contains("SPATIAL") Then
-                                                Dim clipbnd As Filters.SpatialFilter = Nothing
-                                                clipbnd = dditem.Value.GetObject(OpenMode.ForRead)
+                                                Dim clipbnd As Filters.SpatialFilter = dditem.Value.GetObject(OpenMode.ForRead)
                                                 ' If the clip is disabled, ClipBounds keeps its
                                                 ' previous value, which is Nothing when no enabled
                                                 ' filter was seen.
@@ -259,7 +258,6 @@ Public Class AcScriptObjects_XRefBlkSync
                             blkref = StdTa.GetObject(ObjId, OpenMode.ForRead)
                             blktableRec = StdTa.GetObject(blkref.BlockTableRecord, OpenMode.ForRead)
                             Dim xrefFN As String = blktableRec.PathName
-                            Dim oxreffi As New System.IO.FileInfo(blktableRec.PathName)
                             ' A path that does not exist as given, or that starts with '.', is
                             ' resolved against the drawing's folder. For example, "..\x.dwg"
                             ' beside C:\p\d.dwg becomes C:\p\..\x.dwg.
@@ -415,18 +413,14 @@ Public Class AcScriptObjects_XRefBlkSync
                                     If Not blkfound Is Nothing Then
                                         'Block verschieben
                                         Dim movevec As New Vector3d(xrefblk.Position.X - blkfound.Position.X, xrefblk.Position.Y - blkfound.Position.Y, 0)
-                                        Dim mTran As New Matrix3d
-                                        mTran = Matrix3d.Displacement(movevec)
-                                        blkfound.TransformBy(mTran)
+                                        blkfound.TransformBy(Matrix3d.Displacement(movevec))
                                         blkfound.Rotation = xrefblk.Rotation
                                         ' The scale is set to the configured uniform value rather
                                         ' than taken from the xref block.
                                         blkfound.ScaleFactors = New Scale3d(Me.pImportBlkScaleDest, Me.pImportBlkScaleDest, Me.pImportBlkScaleDest)
 
                                         'Ident. setzen 
-                                        Dim dbobjrbref As New ResultBuffer(New TypedValue(1001, eedAppname), New TypedValue(1000, "FOUND"))
-                                        blkfound.XData = dbobjrbref
-                                        dbobjrbref = Nothing
+                                        blkfound.XData = New ResultBuffer(New TypedValue(1001, eedAppname), New TypedValue(1000, "FOUND"))
                                         pSyncedBlks.Add(blkfound.ObjectId)
 
                                         'Attribute syncronisieren
@@ -479,7 +473,7 @@ Public Class AcScriptObjects_XRefBlkSync
                 For Each oBl In IDObjectColl
                     Try
                         'zuerst den Block laden
-                        Dim clonedblkref As BlockReference = CType(oldta.GetObject(clone.Lookup(CType(oBl, ObjectId)).Value, OpenMode.ForWrite), BlockReference)
+                        Dim clonedblkref As BlockReference = CType(oldta.GetObject(clone.Lookup(oBl).Value, OpenMode.ForWrite), BlockReference)
                         'Layer-Konvertierung
                         Dim layDest As String = ""
                         ' The first key that matches wins. Keys are lower case and act as Like

@@ -151,8 +151,6 @@ Public Class AcScriptObjects_XRefImp
                                 ta.Dispose()
                                 ta = AcadDoc.Database.TransactionManager.StartTransaction 'DANGEROUS
 
-                                Dim oFILE As New IO.FileInfo(pRefDWGfile)
-
                                 ' A missing or dot-prefixed path is resolved against the drawing's
                                 ' folder: ".\sub\a.dwg" next to C:\p\x.dwg becomes
                                 ' C:\p\.\sub\a.dwg. A rooted path passes through Combine
@@ -245,20 +243,15 @@ Public Class AcScriptObjects_XRefImp
             'SPATIAL Filter auswerten
             Dim bXRefClipped As Boolean = False
             Dim tXRefClipBounds As Point2dCollection = Nothing
-            Dim objId As ObjectId
 
-            objId = xrefBlockRef.ExtensionDictionary
-            If Not objId.IsNull Then
+            If Not xrefBlockRef.ExtensionDictionary.IsNull Then
                 Dim oExtensionDict As DBDictionary = ta.GetObject(xrefBlockRef.ExtensionDictionary, OpenMode.ForRead, False, True)
                 For Each de As DBDictionaryEntry In oExtensionDict
                     If de.ToString.Contains("ACAD_FILTER") Then
-                        objId = de.Value
-                        Dim oFilterDict As DBDictionary = objId.GetObject(OpenMode.ForRead)
+                        Dim oFilterDict As DBDictionary = de.Value.GetObject(OpenMode.ForRead)
                         For Each de2 As DBDictionaryEntry In oFilterDict
                             If de2.ToString.Contains("SPATIAL") Then
-                                Dim filter As Filters.SpatialFilter = Nothing
-                                objId = de2.Value
-                                filter = objId.GetObject(OpenMode.ForRead)
+                                Dim filter As Filters.SpatialFilter = de2.Value.GetObject(OpenMode.ForRead)
                                 ' A disabled clip leaves tXRefClipBounds as Nothing, so every
                                 ' matching object is kept.
                                 bXRefClipped = filter.Definition.Enabled
@@ -423,8 +416,6 @@ Public Class AcScriptObjects_XRefImp
                         If Not tXRefClipBounds Is Nothing AndAlso Not CheckClip(oItem, tXRefClipBounds) Then
                             'pick not in XRef-clipping boundaries then do not import!!!
                             oItem.Erase()
-                        Else
-                            System.Diagnostics.Debug.Print("")
                         End If
                     Catch ex As Exception
                         If oItem IsNot Nothing Then oItem.Erase()
@@ -524,7 +515,7 @@ Public Class AcScriptObjects_XRefImp
         Set(value As String)
             ' ';' is allowed here because it separates names. An invalid value shows a message and
             ' leaves the previous value in place.
-            If value.Trim.IndexOfAny(CStr(CBoxToolsCAD.CBoxConstants.DisallowedCharForNAMES.Replace(";", ""))) >= 0 Then
+            If value.Trim.IndexOfAny(CBoxToolsCAD.CBoxConstants.DisallowedCharForNAMES.Replace(";", "")) >= 0 Then
                 If LanguageCodeShort.ToUpper.StartsWith("DE") Then
                     MsgBox("Layername enthält nicht zulässige Zeichen (nicht zulässig: '" & CBoxToolsCAD.CBoxConstants.DisallowedCharForNAMES & "').")
                 Else
