@@ -303,7 +303,7 @@ Public Class AcScriptObjects_XRefBlkSync
                 ' An xdata buffer holding only the application name removes this application's
                 ' xdata from the entity. This clears the FOUND markers on the target layers,
                 ' leaving xdata of other applications untouched.
-                ent.XData = New ResultBuffer(New TypedValue(1001, eedAppname))
+                ent.XData = New ResultBuffer(New TypedValue(DxfCode.ExtendedDataRegAppName, eedAppname))
             Next
         End If
     End Sub
@@ -420,7 +420,7 @@ Public Class AcScriptObjects_XRefBlkSync
                                         blkfound.ScaleFactors = New Scale3d(Me.pImportBlkScaleDest, Me.pImportBlkScaleDest, Me.pImportBlkScaleDest)
 
                                         'Ident. setzen 
-                                        blkfound.XData = New ResultBuffer(New TypedValue(1001, eedAppname), New TypedValue(1000, "FOUND"))
+                                        blkfound.XData = New ResultBuffer(New TypedValue(DxfCode.ExtendedDataRegAppName, eedAppname), New TypedValue(DxfCode.ExtendedDataAsciiString, "FOUND"))
                                         pSyncedBlks.Add(blkfound.ObjectId)
 
                                         'Attribute syncronisieren

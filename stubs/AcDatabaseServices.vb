@@ -84,6 +84,14 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Sub
     End Class
 
+    Public Enum DxfCode
+        Start = 0
+        BlockName = 2
+        LayerName = 8
+        ExtendedDataAsciiString = 1000
+        ExtendedDataRegAppName = 1001
+    End Enum
+
     Public Structure TypedValue
         Public ReadOnly TypeCode As Short, Value As Object
         Public Sub New(typeCode As Integer, value As Object)

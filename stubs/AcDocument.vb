@@ -73,9 +73,9 @@ Namespace Autodesk.AutoCAD.EditorInput
         End Function
         Private Shared Function Field(ent As Entity, code As Short) As String
             Select Case code
-                Case 0
+                Case DxfCode.Start
                     Return If(TypeOf ent Is BlockReference, "INSERT", If(TypeOf ent Is Polyline, "LWPOLYLINE", ent.GetType.Name.ToUpper))
-                Case 2
+                Case DxfCode.BlockName
                     Return If(TypeOf ent Is BlockReference, CType(ent, BlockReference).Name, "")
                 Case Else
                     Return ent.Layer

@@ -25,12 +25,12 @@ Namespace TORTERIO.TORTERIOAcadConn
 
         ''' <summary>Entities on the layers (';'-separated wildcard patterns); Nothing when none.</summary>
         Public Function getSelectionSet(ed As Editor, layers As String, modelSpaceOnly As Boolean, showMessage As Boolean, prompt As String) As SelectionSet
-            Return SelectBy(ed, New TypedValue(8, layers))
+            Return SelectBy(ed, New TypedValue(DxfCode.LayerName, layers))
         End Function
 
         ''' <summary>Block references of the named blocks on the layers; an empty list sets no condition.</summary>
         Public Function getSelectionSet_ByBlockNames(ed As Editor, blockNames As String, layers As String, modelSpaceOnly As Boolean, showMessage As Boolean, prompt As String) As SelectionSet
-            Return SelectBy(ed, New TypedValue(0, "INSERT"), New TypedValue(2, blockNames), New TypedValue(8, layers))
+            Return SelectBy(ed, New TypedValue(DxfCode.Start, "INSERT"), New TypedValue(DxfCode.BlockName, blockNames), New TypedValue(DxfCode.LayerName, layers))
         End Function
 
         Private Function SelectBy(ed As Editor, ParamArray conditions As TypedValue()) As SelectionSet
