@@ -14,12 +14,12 @@ Module Drawings
     ''' <summary>Runs the item on the drawing; returns the saved drawing's lines and what was printed.</summary>
     Function Run(ByVal item As CBoxBase, ByVal drawing As String, ByRef printed As String, Optional ByRef ok As Boolean = False) As String()
         Dim doc As New Document(drawing)
-        Dim out As New StringWriter, console0 As TextWriter = Console.Out
+        Dim out As New StringWriter, consoleOut As TextWriter = Console.Out
         Console.SetOut(out)
         Try
             ok = item.executeFunction(doc)
         Finally
-            Console.SetOut(console0)
+            Console.SetOut(consoleOut)
         End Try
         printed = out.ToString
         doc.Database.SaveAs(drawing & ".result")
